@@ -311,7 +311,7 @@ Module Module1
                                 L += 1
                                 If L > 20 Then
                                     MsgBox("Could not open")
-                                    Exit Do
+                                    Exit Sub
                                 End If
                                 Try
                                     rXdr = My.Computer.FileSystem.OpenTextFileReader(DataFile)
@@ -331,6 +331,7 @@ Module Module1
                                 If Lc = 2 Then 'Check Lock and Key
                                     CheckLines = rXdr.ReadLine
                                     If Not CheckLines.Contains(fL1ine) Then
+                                        rXdr.Close() : _wXdr.Close() : IO.File.Delete(_DatFile)
                                         MsgBox("Resume from Pause will not be possible (file mismatch)")
                                         Exit Sub
                                     End If
@@ -962,6 +963,7 @@ Module Module1
                     VolLevelPos = Line3.IndexOf(":VL:")
                     Exit Do
                 Catch
+                    _Rd.Close()
                     If Iteration > 3 Then Return 999
                     If IO.File.Exists("XXDat0000.das") Then
                         IO.File.Copy("XXDat0000.das", "XXDat0000.dao", True)
@@ -1355,7 +1357,7 @@ Module Module1
                         Exit Do
                     Catch
                         FC += 1
-                        If FC > 10 Then _Read.Close() : Exit Sub
+                        If FC > 10 Then _Read?.Close() : Exit Sub
                         Thread.Sleep(100)
                     End Try
                 Loop
@@ -1397,7 +1399,7 @@ Module Module1
                             Return VLVL
                         Catch
                             FC += 1
-                            If FC > 10 Then _Read.Close() : Return 24
+                            If FC > 10 Then _Read?.Close() : Return 24
                             Thread.Sleep(100)
                         End Try
                     Loop
@@ -1437,7 +1439,7 @@ Module Module1
                             Return VLVL
                         Catch
                             FC += 1
-                            If FC > 10 Then _Read.Close() : Return 24
+                            If FC > 10 Then _Read?.Close() : Return 24
                             Thread.Sleep(100)
                         End Try
                     Loop

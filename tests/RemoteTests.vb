@@ -88,9 +88,15 @@ Public Class RemoteTests
         Assert.Equal("K", Read("Remote.dat"))
     End Sub
 
-    <Fact>
-    Public Sub UpMovesLevelsByStepsFromRemote()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub UpMovesLevelsByStepsFromRemote(ShortDao As Boolean)
         VolumeFolder("30", "2")
+        If ShortDao Then ' repaired from XXDat0000.das
+            File.Move(Path.Combine(Dir, "XXDat0000.dao"), Path.Combine(Dir, "XXDat0000.das"))
+            Write("XXDat0000.dao", "a", "b")
+        End If
         Assert.True(Run("U"))
         Assert.Equal("32", Read("XXVV.dat"))
         Assert.Equal("26", Read("XXVX.dat"))
@@ -157,6 +163,7 @@ Public Class RemoteTests
         Write("XXDat0001.dao", DataFile("lock OTHER"))
         StartEngine()
         Assert.False(Run("E", 5)) ' the "file mismatch" box
+        Assert.False(Has("XXDat0001.dat"))
         Assert.Equal(DataFile("lock OTHER"), File.ReadAllLines(Path.Combine(Dir, "XXDat0001.dao")))
     End Sub
 
