@@ -72,7 +72,7 @@ Module Module1
     ''' </summary>
     Public RemoteCommand
     ''' <summary>
-    ''' Shared by every process scan; each call to Process.GetProcesses overwrites it.
+    ''' Shared by every process scan; each call to Process.GetProcessesByName overwrites it.
     ''' </summary>
     Public Processes As Process()
     ''' <summary>
@@ -497,7 +497,7 @@ Module Module1
                 ' While a StartThrough signal is outstanding, every other request is dropped.
                 If StartThrough And StartThroughParameter <> "StartThrough" Then Exit Sub
 
-                Processes = Process.GetProcesses
+                Processes = Process.GetProcessesByName("XXEngine3")
                 For Each _Process As Process In Processes
 
                     ' Process.ToString gives the type name followed by the process name in
@@ -695,7 +695,7 @@ Module Module1
                 End If
             End If
 
-            Processes = Process.GetProcesses
+            Processes = Process.GetProcessesByName(ProcessName)
             For Each _Process As Process In Processes
 
                 If _Process.ProcessName.ToString.ToUpper = ProcessName Then
@@ -806,7 +806,7 @@ Module Module1
     ''' whenever it exists. The first matching process decides.
     ''' </summary>
     Public Function Engine3IsRunning(Optional ByVal RunningIdle As Boolean = False, Optional ByVal OrJustRunning As Boolean = False) As Boolean
-        Processes = Process.GetProcesses
+        Processes = Process.GetProcessesByName("XXEngine3")
         For Each _Process As Process In Processes
             If _Process.ToString = "System.Diagnostics.Process (XXEngine3)" Then
                 If Not RunningIdle And Not OrJustRunning Then If IO.File.Exists("Idle.dat") Then Return False

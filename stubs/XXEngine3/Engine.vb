@@ -6,6 +6,8 @@ Module Engine
     Sub Main(ByVal Args() As String)
         Do Until IO.File.Exists("X3Quit.dat")
             Try
+                ' A pause writes X3Pause.dat just after X3MustIdle.dat, so it is filled before going idle.
+                If IO.File.Exists("X3MustIdle.dat") AndAlso Not IO.File.Exists("Idle.dat") Then Threading.Thread.Sleep(100)
                 If IO.File.Exists("X3Pause.dat") AndAlso New IO.FileInfo("X3Pause.dat").Length = 0 Then
                     IO.File.WriteAllLines("X3Pause.dat", Args)
                 End If
