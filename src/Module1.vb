@@ -258,8 +258,8 @@ Module Module1
                             Thread.Sleep(50)
 
                             Dim rXdr As IO.StreamReader
-                            Dim fL1ine As String
-                            Dim fL2ine As String
+                            Dim LockKey As String
+                            Dim GoLine As String
                             rXdr = My.Computer.FileSystem.OpenTextFileReader("X3Pause.dat")
                             ' X3Pause.dat is read only once the engine is inactive; with fewer
                             ' than two lines there is nothing to patch and the helper ends.
@@ -267,12 +267,12 @@ Module Module1
                                 rXdr.Close()
                                 Exit Sub
                             End If
-                            fL1ine = rXdr.ReadLine
+                            LockKey = rXdr.ReadLine
                             If rXdr.EndOfStream Then
                                 rXdr.Close()
                                 Exit Sub
                             End If
-                            fL2ine = rXdr.ReadLine
+                            GoLine = rXdr.ReadLine
                             rXdr.Close()
                             Dim DataFile As String = ""
                             Dim FLTFile As String = ""
@@ -330,7 +330,7 @@ Module Module1
                                 Lc += 1
                                 If Lc = 2 Then 'Check Lock and Key
                                     CheckLines = rXdr.ReadLine
-                                    If Not CheckLines.Contains(fL1ine) Then
+                                    If Not CheckLines.Contains(LockKey) Then
                                         rXdr.Close() : _wXdr.Close() : IO.File.Delete(_DatFile)
                                         MsgBox("Resume from Pause will not be possible (file mismatch)")
                                         Exit Sub
@@ -338,7 +338,7 @@ Module Module1
                                     _wXdr.WriteLine(CheckLines)
                                 ElseIf Lc = 14 Then 'Insert GoLine
                                     CheckLines = rXdr.ReadLine
-                                    CheckLines = fL2ine.PadLeft(4, " ") & CheckLines.Substring(4)
+                                    CheckLines = GoLine.PadLeft(4, " ") & CheckLines.Substring(4)
                                     _wXdr.WriteLine(CheckLines)
                                 Else
                                     _wXdr.WriteLine(rXdr.ReadLine)
@@ -713,8 +713,7 @@ Module Module1
                     Else
                         ' Reading Handle of a process this account can't open throws, which ends
                         ' the scan in the Catch with False.
-                        Dim handlonga As IntPtr = _Process.Handle
-                        Dim handlong As Long = handlonga.ToString
+                        Dim ProcessHandle As IntPtr = _Process.Handle
                         If SuspRes = "S" Then
                             SuspendProcess(_Process)
                         ElseIf SuspRes = "R" Then
@@ -941,7 +940,7 @@ Module Module1
         End Try
     End Sub
 
-    Public Function VLevelDifferenceWithStart(ByVal NotchesToapply As Integer) As Integer
+    Public Function VLevelDifferenceWithStart(ByVal NotchesToApply As Integer) As Integer
         Dim _Rd As IO.StreamReader
         Dim Iteration As Integer = 0
         Try
@@ -996,17 +995,17 @@ Module Module1
             VolLevelValue = RemapVLevelToVolFactor(VolLevel)
 
             Dim Counter As Short
-            Dim Line5 As Integer
+            Dim Line14 As Integer
 
             For Counter = 1 To 10
                 _Rd.ReadLine()
             Next
-            Line5 = Val(_Rd.ReadLine)
-            If NotchesToapply > 0 And Line5 / VolLevelValue > MaxVolume16bits Then
+            Line14 = Val(_Rd.ReadLine)
+            If NotchesToApply > 0 And Line14 / VolLevelValue > MaxVolume16bits Then
                 _Rd.Close()
                 Return 999
             End If
-            VolLevel = VolLevel + NotchesToapply
+            VolLevel = VolLevel + NotchesToApply
             _Rd.Close()
             Return VolLevel
         Catch
