@@ -322,10 +322,7 @@ Module Module1
                             Loop
                             Dim _wXdr As IO.StreamWriter
                             _wXdr = My.Computer.FileSystem.OpenTextFileWriter(_DatFile, False)
-                            Dim Lc As String
-                            ' Lc is a String counted through implicit conversion; the comparisons
-                            ' with 2 and 14 are numeric.
-                            Lc = 0
+                            Dim Lc As Integer = 0
                             While Not rXdr.EndOfStream
                                 Lc += 1
                                 If Lc = 2 Then 'Check Lock and Key
@@ -513,7 +510,6 @@ Module Module1
                             Exit Sub
                         ElseIf StartThroughParameter = "StartGraphics" Then
                             Dim _go As IO.FileStream
-                            Dim gok As Integer = -1
                             ' Deleted and created again, so the engine sees a new, empty hidden
                             ' XXShutOff.dat.
                             IO.File.Delete("XXShutOff.dat")
@@ -555,7 +551,7 @@ Module Module1
                                         If StartThroughDirect Then
                                             _go = My.Computer.FileSystem.OpenTextFileWriter("XXStartThroughV.dat", False)
                                             _go.WriteLine(VLevelValue.ToString)
-                                            _go.WriteLine(VLevelNotches.ToString, True)
+                                            _go.WriteLine(VLevelNotches.ToString)
                                             _go.Close()
                                         End If
                                         Exit Do
@@ -628,11 +624,7 @@ Module Module1
                                         If ConsecChecks > 20 Then Exit Do
                                         _Process.Kill()
                                         Thread.Sleep(100)
-                                        If Engine3IsRunning(True, True) Then
-
-                                        Else
-                                            Exit Do
-                                        End If
+                                        If Not Engine3IsRunning(True, True) Then Exit Do
                                     Loop
                                 End If
                             End If
@@ -698,7 +690,7 @@ Module Module1
             Processes = Process.GetProcessesByName(ProcessName)
             For Each _Process As Process In Processes
 
-                If _Process.ProcessName.ToString.ToUpper = ProcessName Then
+                If _Process.ProcessName.ToUpper = ProcessName Then
 
                     If MainWindowName <> "" Then
                         ' A window title matches when its lower-cased form equals the given name
@@ -720,7 +712,6 @@ Module Module1
                             ResumeProcess(_Process)
                         Else
                             Dim CPID As Integer = _Process.Id
-                            Dim LC As Process = Process.GetCurrentProcess
                             Dim CID As Integer = Process.GetCurrentProcess.Id
                             ' KillSelf terminates only the current process; otherwise only other
                             ' processes are killed or counted.
@@ -792,9 +783,7 @@ Module Module1
         If IO.File.Exists("Remote.dat") Then
             ' Returns the whole file content; a trailing newline or other extra characters would
             ' make IsDigit reject it.
-            Dim _RCommand = My.Computer.FileSystem.ReadAllText("Remote.dat")
-            GetLastRemoteCommand = _RCommand
-            Exit Function
+            Return My.Computer.FileSystem.ReadAllText("Remote.dat")
         End If
         Return ""
     End Function
@@ -860,17 +849,13 @@ Module Module1
                 Exit Sub
             End If
 
-            Dim EngineIsRunning As Boolean = False
-
-            Dim SavedVLevel As Integer = VLevelValue
             If VLevelNotches = 999 Then VLevelNotches = 0
             Dim VlevelDiff = VLevelDifferenceWithStart(Steps)
             ' A result of 999 means the stored data couldn't be read or the step would go past the
             ' 16-bit limit. While the engine is active that refuses the change; otherwise the
             ' current VLevelValue is used as the base.
             If VlevelDiff = 999 Then 'Changes are not idle
-                EngineIsRunning = Engine3IsRunning()
-                If EngineIsRunning Then
+                If Engine3IsRunning() Then
                     If StartThroughDirect Then
                         IO.File.Delete("XXRequestPending.dat")
                         StartThrough = False
@@ -880,7 +865,7 @@ Module Module1
                 End If
                 VlevelDiff = VLevelValue
             End If
-            VLevelDB = CDec(VLevelDB) + 1.5 * Steps
+            VLevelDB = VLevelDB + 1.5 * Steps
             VLevelValue = VLevelValue + Steps
             VLevelNotches = VLevelNotches + Steps
             ' VLevelDirect combines the level from VLevelDifferenceWithStart (which already
@@ -909,16 +894,12 @@ Module Module1
                 Exit Sub
             End If
 
-            Dim EngineIsRunning As Boolean = False
-
-            Dim SavedVLevel As Integer = VLevelValue
             If VLevelNotches = 999 Then VLevelNotches = 0
             ' Steps is negated, so the 16-bit clipping check in VLevelDifferenceWithStart, which
             ' only applies to positive notches, never refuses a down step.
             Dim VlevelDiff = VLevelDifferenceWithStart(-Steps)
             If VlevelDiff = 999 Then
-                EngineIsRunning = Engine3IsRunning()
-                If EngineIsRunning Then
+                If Engine3IsRunning() Then
                     If StartThroughDirect Then
                         IO.File.Delete("XXRequestPending.dat")
                         StartThrough = False
@@ -928,7 +909,7 @@ Module Module1
                 End If
                 VlevelDiff = VLevelValue
             End If
-            VLevelDB = CDec(VLevelDB) - 1.5 * Steps
+            VLevelDB = VLevelDB - 1.5 * Steps
             VLevelValue = VLevelValue - Steps
             VLevelNotches = VLevelNotches - Steps
             VLevelDirect = VlevelDiff + VLevelNotches
@@ -1342,7 +1323,7 @@ Module Module1
             ' file's first line; an empty first line leaves VLevelDB unchanged, and read failures
             ' are retried up to 10 times, 100 ms apart.
             If Not IO.File.Exists("XXVL.dat") Then
-                VLevelDB = CDec(VLevelValue * 1.5)
+                VLevelDB = VLevelValue * 1.5
             Else
                 Dim FC As Integer = 0
                 Do
@@ -1352,7 +1333,7 @@ Module Module1
                         vdb = _Read.ReadLine()
                         _Read.Close()
                         If vdb = "" Then Exit Sub
-                        VLevelDB = CDec(Val(vdb))
+                        VLevelDB = Val(vdb)
                         Exit Do
                     Catch
                         FC += 1
@@ -1383,8 +1364,7 @@ Module Module1
                 Return 0
             Else
                 If Not IO.File.Exists("XXVV.dat") Then
-                    Dim VLVL As Integer = 24
-                    Return VLVL
+                    Return 24
                 Else
                     Dim FC As Integer = 0
                     Do
@@ -1394,8 +1374,7 @@ Module Module1
                             VL = _Read.ReadLine()
                             _Read.Close()
                             If VL = "" Then Return 24
-                            Dim VLVL As Integer = Val(VL)
-                            Return VLVL
+                            Return Val(VL)
                         Catch
                             FC += 1
                             If FC > 10 Then _Read?.Close() : Return 24
@@ -1423,8 +1402,7 @@ Module Module1
                 Return 0
             Else
                 If Not IO.File.Exists("XXVX.dat") Then
-                    Dim VLVL As Integer = 24
-                    Return VLVL
+                    Return 24
                 Else
                     Dim FC As Integer = 0
                     Do
@@ -1434,8 +1412,7 @@ Module Module1
                             VL = _Read.ReadLine()
                             _Read.Close()
                             If VL = "" Then Return 24
-                            Dim VLVL As Integer = Val(VL)
-                            Return VLVL
+                            Return Val(VL)
                         Catch
                             FC += 1
                             If FC > 10 Then _Read?.Close() : Return 24
