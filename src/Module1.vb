@@ -488,152 +488,148 @@ Module Module1
         ' running with Idle.dat present.
         If StartThroughParameter <> "RemoveFromMemory" And StartThroughParameter <> "StartGraphics" Then If Engine3IsRunning(True) Then Exit Sub
 
-        If True Then
-            Try
+        Try
 
-                ' While a StartThrough signal is outstanding, every other request is dropped.
-                If StartThrough And StartThroughParameter <> "StartThrough" Then Exit Sub
+            ' While a StartThrough signal is outstanding, every other request is dropped.
+            If StartThrough And StartThroughParameter <> "StartThrough" Then Exit Sub
 
-                Processes = Process.GetProcessesByName("XXEngine3")
-                For Each _Process As Process In Processes
+            Processes = Process.GetProcessesByName("XXEngine3")
+            For Each _Process As Process In Processes
 
-                    ' Process.ToString gives the type name followed by the process name in
-                    ' parentheses, so this matches processes named XXEngine3.
-                    If _Process.ToString = "System.Diagnostics.Process (XXEngine3)" Then
-                        ' Writes XXStartThroughRequest.dat, lowers priority and stops at the first
-                        ' engine process found.
-                        If StartThroughParameter = "StartThroughRequest" Then
-                            Dim _go As IO.FileStream
-                            _go = IO.File.OpenWrite("XXStartThroughRequest.dat")
-                            _go.Close()
-                            _Process.PriorityClass = ProcessPriorityClass.Idle
+                ' Process.ToString gives the type name followed by the process name in
+                ' parentheses, so this matches processes named XXEngine3.
+                If _Process.ToString = "System.Diagnostics.Process (XXEngine3)" Then
+                    ' Writes XXStartThroughRequest.dat, lowers priority and stops at the first
+                    ' engine process found.
+                    If StartThroughParameter = "StartThroughRequest" Then
+                        Dim _go As IO.FileStream
+                        _go = IO.File.OpenWrite("XXStartThroughRequest.dat")
+                        _go.Close()
+                        _Process.PriorityClass = ProcessPriorityClass.Idle
+                        Exit Sub
+                    ElseIf StartThroughParameter = "StartGraphics" Then
+                        Dim _go As IO.FileStream
+                        ' Deleted and created again, so the engine sees a new, empty hidden
+                        ' XXShutOff.dat.
+                        IO.File.Delete("XXShutOff.dat")
+                        _go = IO.File.OpenWrite("XXShutOff.dat")
+                        _go.Close()
+                        Try
+                            IO.File.SetAttributes("XXShutOff.dat", IO.FileAttributes.Hidden)
+                        Catch
+                        End Try
+                        _Process.PriorityClass = ProcessPriorityClass.Idle
+                        Exit Sub
+                    ElseIf StartThroughParameter = "StopGraphics" Then
+                        ' Both paths here leave without writing anything.
+                        If NoShow And (RemoteCommand.ToUpper = "N" Or RemoteCommand.ToUpper = "L" Or RemoteCommand = "^") Then
                             Exit Sub
-                        ElseIf StartThroughParameter = "StartGraphics" Then
-                            Dim _go As IO.FileStream
-                            ' Deleted and created again, so the engine sees a new, empty hidden
-                            ' XXShutOff.dat.
-                            IO.File.Delete("XXShutOff.dat")
-                            _go = IO.File.OpenWrite("XXShutOff.dat")
+                        End If
+                        Exit Sub
+                    Else
+                        Dim ConsecChecks As Integer = 0
+                        If StartThroughParameter = "StartThrough" Then
+                            ' OpenTextFileWriter with append False truncates, leaving an empty
+                            ' hidden XXStartThrough.dat.
+                            Dim _go = My.Computer.FileSystem.OpenTextFileWriter("XXStartThrough.dat", False)
                             _go.Close()
                             Try
-                                IO.File.SetAttributes("XXShutOff.dat", IO.FileAttributes.Hidden)
+                                IO.File.SetAttributes("XXStartThrough.dat", IO.FileAttributes.Hidden)
                             Catch
                             End Try
+
+                            Dim DenyLoop As Integer = 0
+
+                            ' The level file is written as VLevelValue on one line and then
+                            ' VLevelNotches. Up to 15 failed attempts are retried 100 ms apart
+                            ' before giving up silently.
+                            Do
+                                Try
+                                    If StartThroughDirect Then
+                                        _go = My.Computer.FileSystem.OpenTextFileWriter("XXStartThroughV.dat", False)
+                                        _go.WriteLine(VLevelValue.ToString)
+                                        _go.WriteLine(VLevelNotches.ToString)
+                                        _go.Close()
+                                    End If
+                                    Exit Do
+                                Catch
+                                    DenyLoop += 1
+                                    If DenyLoop > 15 Then Exit Do
+                                    Thread.Sleep(100)
+                                End Try
+                            Loop
+
+                            ' XXRequestPending.dat is recreated as a hidden file. Main's wait
+                            ' loop in another instance of this helper keeps waiting while this
+                            ' file exists, and the notch handlers delete it when a change is
+                            ' refused.
+                            Try
+                                IO.File.Delete("XXRequestPending.dat")
+                            Catch
+                            End Try
+                            Try
+                                Dim _RP As IO.StreamWriter
+                                _RP = My.Computer.FileSystem.OpenTextFileWriter("XXRequestPending.dat", False)
+                                _RP.Close()
+                                Try
+                                    IO.File.SetAttributes("XXRequestPending.dat", IO.FileAttributes.Hidden)
+                                Catch
+                                End Try
+                            Catch
+                            End Try
+
                             _Process.PriorityClass = ProcessPriorityClass.Idle
-                            Exit Sub
-                        ElseIf StartThroughParameter = "StopGraphics" Then
-                            ' Both paths here leave without writing anything.
-                            If NoShow And (RemoteCommand.ToUpper = "N" Or RemoteCommand.ToUpper = "L" Or RemoteCommand = "^") Then
-                                Exit Sub
+
+                            ' Cleared here so that a StartGraphics or similar call later in
+                            ' the same run isn't blocked by the guard above.
+                            StartThrough = False
+
+                            If NoShow Then Exit Sub
+
+                            If Not NoShow Then
+                                ' Only when NoShow is False: waits up to 420 rounds of 50 ms
+                                ' (about 21 seconds) for XXDat0001.dau to disappear.
+                                While True
+                                    If Not IO.File.Exists("XXDat0001.dau") Then Exit While
+                                    If ConsecChecks > 420 Then Exit While
+                                    Thread.Sleep(50)
+                                    ConsecChecks += 1
+                                End While
                             End If
                             Exit Sub
                         Else
-                            Dim ConsecChecks As Integer = 0
-                            If StartThroughParameter = "StartThrough" Then
-                                ' OpenTextFileWriter with append False truncates, leaving an empty
-                                ' hidden XXStartThrough.dat.
-                                Dim _go = My.Computer.FileSystem.OpenTextFileWriter("XXStartThrough.dat", False)
+                            ' An empty parameter only requests idle; RemoveFromMemory also
+                            ' drops a hidden X3Quit.dat.
+                            If StartThroughParameter = "" Then Call SetX3MustIdle()
+                            If StartThroughParameter = "RemoveFromMemory" Then
+                                Dim _go As IO.FileStream
+                                _go = IO.File.OpenWrite("X3Quit.dat")
                                 _go.Close()
-                                If True Then
-                                    Try
-                                        IO.File.SetAttributes("XXStartThrough.dat", IO.FileAttributes.Hidden)
-                                    Catch
-                                    End Try
-                                End If
-
-                                Dim DenyLoop As Integer = 0
-
-                                ' The level file is written as VLevelValue on one line and then
-                                ' VLevelNotches. Up to 15 failed attempts are retried 100 ms apart
-                                ' before giving up silently.
+                                Try
+                                    IO.File.SetAttributes("X3Quit.dat", IO.FileAttributes.Hidden)
+                                Catch
+                                End Try
+                            End If
+                            _Process.PriorityClass = ProcessPriorityClass.Idle
+                            ConsecChecks = 0
+                            If StartThroughParameter = "RemoveFromMemory" Then
+                                ' Kills and rechecks up to 20 times, 100 ms apart, until no
+                                ' XXEngine3 process is left; an exception from Kill ends the
+                                ' whole call through the outer Catch.
                                 Do
-                                    Try
-                                        If StartThroughDirect Then
-                                            _go = My.Computer.FileSystem.OpenTextFileWriter("XXStartThroughV.dat", False)
-                                            _go.WriteLine(VLevelValue.ToString)
-                                            _go.WriteLine(VLevelNotches.ToString)
-                                            _go.Close()
-                                        End If
-                                        Exit Do
-                                    Catch
-                                        DenyLoop += 1
-                                        If DenyLoop > 15 Then Exit Do
-                                        Thread.Sleep(100)
-                                    End Try
+                                    ConsecChecks += 1
+                                    If ConsecChecks > 20 Then Exit Do
+                                    _Process.Kill()
+                                    Thread.Sleep(100)
+                                    If Not Engine3IsRunning(True, True) Then Exit Do
                                 Loop
-
-                                ' XXRequestPending.dat is recreated as a hidden file. Main's wait
-                                ' loop in another instance of this helper keeps waiting while this
-                                ' file exists, and the notch handlers delete it when a change is
-                                ' refused.
-                                Try
-                                    IO.File.Delete("XXRequestPending.dat")
-                                Catch
-                                End Try
-                                Try
-                                    Dim _RP As IO.StreamWriter
-                                    _RP = My.Computer.FileSystem.OpenTextFileWriter("XXRequestPending.dat", False)
-                                    _RP.Close()
-                                    Try
-                                        If True Then IO.File.SetAttributes("XXRequestPending.dat", IO.FileAttributes.Hidden)
-                                    Catch
-                                    End Try
-                                Catch
-                                End Try
-
-                                _Process.PriorityClass = ProcessPriorityClass.Idle
-
-                                ' Cleared here so that a StartGraphics or similar call later in
-                                ' the same run isn't blocked by the guard above.
-                                StartThrough = False
-
-                                If NoShow Then Exit Sub
-
-                                If Not NoShow Then
-                                    ' Only when NoShow is False: waits up to 420 rounds of 50 ms
-                                    ' (about 21 seconds) for XXDat0001.dau to disappear.
-                                    While True
-                                        If Not IO.File.Exists("XXDat0001.dau") Then Exit While
-                                        If ConsecChecks > 420 Then Exit While
-                                        Thread.Sleep(50)
-                                        ConsecChecks += 1
-                                    End While
-                                End If
-                                Exit Sub
-                            Else
-                                ' An empty parameter only requests idle; RemoveFromMemory also
-                                ' drops a hidden X3Quit.dat.
-                                If StartThroughParameter = "" Then Call SetX3MustIdle()
-                                If StartThroughParameter = "RemoveFromMemory" Then
-                                    Dim _go As IO.FileStream
-                                    _go = IO.File.OpenWrite("X3Quit.dat")
-                                    _go.Close()
-                                    Try
-                                        If True Then IO.File.SetAttributes("X3Quit.dat", IO.FileAttributes.Hidden)
-                                    Catch
-                                    End Try
-                                End If
-                                _Process.PriorityClass = ProcessPriorityClass.Idle
-                                ConsecChecks = 0
-                                If StartThroughParameter = "RemoveFromMemory" Then
-                                    ' Kills and rechecks up to 20 times, 100 ms apart, until no
-                                    ' XXEngine3 process is left; an exception from Kill ends the
-                                    ' whole call through the outer Catch.
-                                    Do
-                                        ConsecChecks += 1
-                                        If ConsecChecks > 20 Then Exit Do
-                                        _Process.Kill()
-                                        Thread.Sleep(100)
-                                        If Not Engine3IsRunning(True, True) Then Exit Do
-                                    Loop
-                                End If
                             End If
                         End If
                     End If
-                Next
-            Catch
-            End Try
-        End If
+                End If
+            Next
+        Catch
+        End Try
     End Sub
 
     ''' <summary>
@@ -645,12 +641,10 @@ Module Module1
             Dim _go As IO.FileStream
             _go = IO.File.OpenWrite("X3MustIdle.dat")
             _go.Close()
-            If True Then
-                Try
-                    IO.File.SetAttributes("X3MustIdle.dat", IO.FileAttributes.Hidden)
-                Catch
-                End Try
-            End If
+            Try
+                IO.File.SetAttributes("X3MustIdle.dat", IO.FileAttributes.Hidden)
+            Catch
+            End Try
         End If
     End Sub
 
