@@ -170,9 +170,7 @@ Module Module1
             ' block that can be exited early. Without XXStartThroughV.dat, VLevelValue stays 0 and
             ' WasRunning stays False.
             If RemoteCommand = "U" Or RemoteCommand = "D" Then
-                Dim Loops As Integer = 0
                 Do
-                    Loops += 1
                     If Not IO.File.Exists("XXStartThroughV.dat") Then Exit Do
                     ' Reads the first line of XXVV.dat, or 24 when that file is missing or its
                     ' first line is empty.
